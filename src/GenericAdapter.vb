@@ -104,12 +104,49 @@ Public Class GenericAdapter
     End Function
 
 
+    ''' <summary>
+    ''' Runs sqlQuery through ExecuteQueryCommands(commandText), trying again after a failure
+    ''' until one try succeeds or failureRetryCount further tries have failed. Nothing when
+    ''' every try failed.
+    ''' </summary>
     Public Function ExecuteQueryCommands(ByVal sqlQuery As String, ByVal failureRetryCount As Integer) As DataTable
-
+        Dim result As DataTable = ExecuteQueryCommands(sqlQuery)
+        Dim retries As Integer = 0
+        While result Is Nothing And retries < failureRetryCount
+            retries += 1
+            result = ExecuteQueryCommands(sqlQuery)
+        End While
+        Return result
     End Function
 
+    ''' <summary>
+    ''' Runs the stored procedure with the given parameters (Nothing: none). With the ODBC
+    ''' provider the name is written in call syntax, e.g. "{call add_entry(?, ?)}".
+    ''' </summary>
+    ''' <returns>True when it ran, False on failure.</returns>
     Public Function ExecuteNonQueryStoredProcedure(ByVal storedProcedureName As String, ByVal parameters() As IDataParameter) As Boolean
-
+        Dim ret As Boolean = False
+        Dim objDBcmd As DbCommand = Nothing
+        Try
+            objDBcmd = CreateCommand(CommandType.StoredProcedure, storedProcedureName)
+            Try
+                If Not parameters Is Nothing Then
+                    For Each param As IDataParameter In parameters
+                        objDBcmd.Parameters.Add(param)
+                    Next
+                End If
+                objDBcmd.Connection.Open()
+                objDBcmd.ExecuteNonQuery()
+                ret = True
+            Finally
+                objDBcmd.Connection.Dispose()
+                objDBcmd.Dispose()
+            End Try
+        Catch ex As Exception
+            ret = False
+            _connError = ex.Message
+        End Try
+        Return ret
     End Function
 
     ''' <summary>
@@ -185,21 +222,84 @@ Public Class GenericAdapter
     End Function
 
 
+    ''' <summary>
+    ''' Opens and closes a connection of the factory on connString. The adapter's own connection
+    ''' string stays as it was.
+    ''' </summary>
+    ''' <returns>True when the connection opened, False otherwise.</returns>
     Public Function ConnectionPing(ByVal connString As String) As Boolean
-
+        Dim ret As Boolean = False
+        Dim objDBcnn As DbConnection = Nothing
+        Try
+            objDBcnn = _dbProviderFactory.CreateConnection
+            Try
+                objDBcnn.ConnectionString = connString
+                objDBcnn.Open()
+                objDBcnn.Close()
+                ret = True
+            Finally
+                objDBcnn.Dispose()
+            End Try
+        Catch ex As Exception
+            ret = False
+            _connError = ex.Message
+        End Try
+        Return ret
     End Function
 
 
     Public Function ConnectionPing() As Boolean
-
+        Return ConnectionPing(_connectionString)
     End Function
 
+    ''' <summary>
+    ''' Runs commandText as text and keeps the provider's column types, as
+    ''' ExecuteTableCommand(tableName) does. A statement that returns no rows gives an empty table.
+    ''' </summary>
+    ''' <returns>The rows, or Nothing on failure.</returns>
     Public Function ExecuteQueryCommands(ByVal commandText As String) As DataTable
-
+        Dim DBDataTable As DataTable = New DataTable
+        Dim objDBcmd As DbCommand = Nothing
+        Dim dtadapter As DbDataAdapter = Nothing
+        Try
+            objDBcmd = CreateCommand(CommandType.Text, commandText)
+            Try
+                dtadapter = _dbProviderFactory.CreateDataAdapter
+                dtadapter.SelectCommand = objDBcmd
+                ' Fill opens the closed connection and closes it again itself.
+                dtadapter.Fill(DBDataTable)
+            Finally
+                If Not dtadapter Is Nothing Then dtadapter.Dispose()
+                objDBcmd.Connection.Dispose()
+                objDBcmd.Dispose()
+            End Try
+        Catch ex As Exception
+            DBDataTable = Nothing
+            _connError = ex.Message
+        End Try
+        Return DBDataTable
     End Function
 
+    ''' <summary>
+    ''' Returns the first column of the first row of commandText's result, or Nothing on failure.
+    ''' </summary>
     Public Function ExecuteScalar(ByVal commandText As String) As Object
-
+        Dim result As Object = Nothing
+        Dim objDBcmd As DbCommand = Nothing
+        Try
+            objDBcmd = CreateCommand(CommandType.Text, commandText)
+            Try
+                objDBcmd.Connection.Open()
+                result = objDBcmd.ExecuteScalar
+            Finally
+                objDBcmd.Connection.Dispose()
+                objDBcmd.Dispose()
+            End Try
+        Catch ex As Exception
+            result = Nothing
+            _connError = ex.Message
+        End Try
+        Return result
     End Function
 
     ''' <summary>
@@ -383,13 +483,29 @@ Public Class GenericAdapter
 
     End Function
 
+    ''' <summary>
+    ''' The same job as ConnectionPing(connString).
+    ''' </summary>
     Public Function TestConnection(ByVal connString As String) As Boolean
-
+        Return ConnectionPing(connString)
     End Function
 
 #End Region
 
 #Region " Private Methods "
+    ''' <summary>
+    ''' A command of the factory on a new, closed connection of its own with the adapter's
+    ''' connection string.
+    ''' </summary>
+    Private Function CreateCommand(ByVal commandType As CommandType, ByVal commandText As String) As DbCommand
+        Dim objDBcmd As DbCommand = _dbProviderFactory.CreateCommand
+        objDBcmd.Connection = _dbProviderFactory.CreateConnection
+        objDBcmd.Connection.ConnectionString = _connectionString
+        objDBcmd.CommandType = commandType
+        objDBcmd.CommandText = commandText
+        Return objDBcmd
+    End Function
+
     ''' <summary>
     ''' Doubles each closing bracket, so "a]b" becomes "a]]b". Nothing passes through unchanged
     ''' and formats as an empty name.

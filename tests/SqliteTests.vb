@@ -104,6 +104,42 @@ Public Class SqliteTests
         Assert.Equal(New Object() {"Anna", "Bob", "Cy", "Dee"}, Column(adapter.ExecuteTableCommand("people"), "name"))
     End Sub
 
+    <Fact>
+    Public Sub ExecuteQueryCommandsReadsRowsAndRunsStatements()
+        Dim adapter As GenericAdapter = NewAdapter()
+        Dim adults As DataTable = adapter.ExecuteQueryCommands("SELECT name, age FROM people WHERE age > 20 ORDER BY id")
+        Assert.Equal(New Object() {"Ann", "Cy"}, Column(adults, "name"))
+        Assert.Equal(GetType(Integer), adults.Columns("age").DataType)
+        Assert.Equal(0, adapter.ExecuteQueryCommands("CREATE TABLE notes (body TEXT)").Rows.Count)
+        Assert.Equal(0, adapter.ExecuteTableCommand("notes").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ExecuteQueryCommandsWithRetries()
+        Dim adapter As GenericAdapter = NewAdapter()
+        Assert.Null(adapter.ExecuteQueryCommands("SELECT * FROM missing", 2))
+        Assert.Equal(3, adapter.ExecuteQueryCommands("SELECT * FROM people", 2).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ExecuteScalarGivesTheFirstValue()
+        Dim adapter As GenericAdapter = NewAdapter()
+        Assert.Equal(3, CInt(adapter.ExecuteScalar("SELECT COUNT(*) FROM people")))
+        Assert.Null(adapter.ExecuteScalar("SELECT COUNT(*) FROM missing"))
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionPingAndTestConnection()
+        Dim adapter As GenericAdapter = NewAdapter()
+        Dim good As String = "Driver=SQLite3;Database=" & _folder & "/other.db"
+        Const bad As String = "Driver=No Such Driver"
+        Assert.True(adapter.ConnectionPing(good))
+        Assert.True(adapter.TestConnection(good))
+        Assert.False(adapter.ConnectionPing(bad))
+        Assert.False(adapter.TestConnection(bad))
+        Assert.True(adapter.ConnectionPing())
+    End Sub
+
     Private Class UpdatingAdapter
         Inherits GenericAdapter
 

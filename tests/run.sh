@@ -1,7 +1,7 @@
 #!/bin/sh
 # Installs the Debian packages that the tests need when they are missing, starts MariaDB on
 # 127.0.0.1 when it is not running, creates the test database and its user, then builds
-# and runs every test.
+# the library, its tests and the example, and runs every test.
 set -e
 cd "$(dirname "$0")/.."
 SUDO=; [ "$(id -u)" = 0 ] || SUDO=sudo
@@ -18,4 +18,5 @@ DB_PASSWORD=${GENERICADAPTER_DB_PASSWORD:-genericadapter}
 $SUDO mariadb -e "CREATE DATABASE IF NOT EXISTS \`$DB\`;
   CREATE USER IF NOT EXISTS '$DB_USER'@'%' IDENTIFIED BY '$DB_PASSWORD';
   GRANT ALL ON \`$DB\`.* TO '$DB_USER'@'%';"
+dotnet build example
 dotnet test tests
