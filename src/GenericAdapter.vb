@@ -473,12 +473,12 @@ Public Class GenericAdapter
             ' tableName so Update finds the matching rows.
             dBDataAdapter.TableMappings.Add("Table", tableName)
         Catch ex2 As Exception
-
+            dBDataAdapter = Nothing
+            _connError = ex2.Message
         Finally
             dbCon.Close()
         End Try
-        ' If opening or generating fails, the adapter is still returned, holding whichever
-        ' commands were set before the failure.
+        ' If opening or generating fails, Nothing is returned and the message is kept in _connError.
         Return dBDataAdapter
 
     End Function

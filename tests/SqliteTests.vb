@@ -102,6 +102,8 @@ Public Class SqliteTests
         ds.Tables("people").Rows.Add(4, "Dee", 25)
         dataAdapter.Update(ds)
         Assert.Equal(New Object() {"Anna", "Bob", "Cy", "Dee"}, Column(adapter.ExecuteTableCommand("people"), "name"))
+        adapter.ExecuteQueryCommands("CREATE TABLE notes (body TEXT)")
+        Assert.Null(adapter.CreateDataAdapter("notes"))
     End Sub
 
     <Fact>
