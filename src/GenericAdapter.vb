@@ -167,8 +167,8 @@ Public Class GenericAdapter
             Try
                 DataAdapterObj = _dbProviderFactory.CreateDataAdapter
                 Try
-                    Names = New DataTable("Schema")
-                    Names.Columns.Add("TableName")
+                    Names = New DataTable(TableNamesSchema.TableName)
+                    Names.Columns.Add(TableNamesSchema.ColumnName)
                     ds = New DataSet
                     Try
                         'Open connection and fetch system data table from db to get list of application tables
